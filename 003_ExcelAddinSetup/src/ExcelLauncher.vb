@@ -1,4 +1,8 @@
 Module ExcelLauncher
+    Sub Main()
+        RegisterAddinsAndLaunchExcel()
+    End Sub
+
     <STAThread()> _
     Sub RegisterAddinsAndLaunchExcel()
         ' Each getter returns an empty string when its InstallRoot key is absent. The Length > 0

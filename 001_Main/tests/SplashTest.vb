@@ -1,0 +1,29 @@
+Imports System.Windows.Forms
+Imports Xunit
+
+Public Class SplashTest
+
+    <Fact>
+    Public Sub ShowsV10BorderlessCentredAndClosesItselfAfterTwoSeconds()
+        Dim splash As New Main.Form1
+        Dim shownSize As Drawing.Size
+        Dim shownLocation As Drawing.Point
+        AddHandler splash.Shown, Sub()
+                                     shownSize = splash.Size
+                                     shownLocation = splash.Location
+                                 End Sub
+        Dim watch As Stopwatch = Stopwatch.StartNew()
+        Application.Run(splash)
+        watch.Stop()
+
+        Dim screen As Drawing.Rectangle = Windows.Forms.Screen.PrimaryScreen.Bounds
+        Assert.Equal(New Drawing.Size(500, 251), shownSize)
+        Assert.Equal(FormBorderStyle.None, splash.FormBorderStyle)
+        Assert.InRange(shownLocation.X, (screen.Width - 500) \ 2, (screen.Width - 499) \ 2)
+        Assert.InRange(shownLocation.Y, (screen.Height - 251) \ 2, (screen.Height - 250) \ 2)
+        Assert.Equal(New Drawing.Size(500, 251), splash.BackgroundImage.Size)
+        Assert.InRange(watch.ElapsedMilliseconds, 1900, 10000)
+        Assert.True(splash.IsDisposed)
+    End Sub
+
+End Class
