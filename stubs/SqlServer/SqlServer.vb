@@ -1,7 +1,7 @@
 ' Stand-in for SQL Server, which can't be had here: a TDS server on 127.0.0.1 that speaks just
 ' enough of the protocol for SqlClient as the plug-in uses it. PRELOGIN is answered with
-' encryption not supported, LOGIN7 with LOGINACK, the collation and DONE, and the sp_executesql RPC of
-' "SELECT <columns> FROM <table> WHERE <column>=@<parameter>" with the matching rows of
+' encryption not supported, LOGIN7 with LOGINACK, the collation and DONE, and the sp_executesql
+' RPC of "SELECT <columns> FROM <table> WHERE <column>=@<parameter>" with the matching rows of
 ' <data folder>/<table>.tsv, a tab-separated file whose first line holds the column names.
 ' Usage: SqlServer <port> <data folder>
 Imports System.IO
@@ -13,6 +13,7 @@ Imports System.Text.RegularExpressions
 Module SqlServer
 
     Private dataFolder As String
+    Private ReadOnly Collation As Byte() = {9, 4, &HD0, 0, &H34} 'Latin1_General_CI_AS
 
     Sub Main(ByVal args As String())
         dataFolder = args(1)
@@ -27,24 +28,29 @@ Module SqlServer
         Loop
     End Sub
 
+    ' Serves one connection; a request it can't answer closes it.
     Private Sub Serve(ByVal client As TcpClient)
         Using client
             Dim stream As NetworkStream = client.GetStream()
-            Do
-                Dim type As Byte
-                Dim message As Byte() = ReadMessage(stream, type)
-                If message Is Nothing Then Exit Do
-                Select Case type
-                    Case &H12 'PRELOGIN: version 15.0.2000, encryption not supported
-                        Send(stream, New Byte() {0, 0, 11, 0, 6, 1, 0, 17, 0, 1, &HFF, 15, 0, 7, &HD0, 0, 0, 2})
-                    Case &H10 'LOGIN7
-                        Send(stream, LoginAck())
-                    Case &H3 'RPC
-                        Send(stream, ExecuteSql(message))
-                    Case Else
-                        Exit Do
-                End Select
-            Loop
+            Try
+                Do
+                    Dim type As Byte
+                    Dim message As Byte() = ReadMessage(stream, type)
+                    If message Is Nothing Then Exit Do
+                    Select Case type
+                        Case &H12 'PRELOGIN: version 15.0.2000, encryption not supported
+                            Send(stream, New Byte() {0, 0, 11, 0, 6, 1, 0, 17, 0, 1, &HFF, 15, 0, 7, &HD0, 0, 0, 2})
+                        Case &H10 'LOGIN7
+                            Send(stream, LoginAck())
+                        Case &H3 'RPC
+                            Send(stream, ExecuteSql(message))
+                        Case Else
+                            Exit Do
+                    End Select
+                Loop
+            Catch ex As Exception
+                Console.Error.WriteLine("SqlServer: " & ex.Message)
+            End Try
         End Using
     End Sub
 
@@ -95,7 +101,9 @@ Module SqlServer
         tokens.Write(CByte(&HAD))
         tokens.Write(CShort(ack.Length))
         tokens.Write(ack.ToArray())
-        tokens.Write(New Byte() {&HE3, 8, 0, 7, 5, 9, 4, &HD0, 0, &H34, 0}) 'ENVCHANGE: collation Latin1_General_CI_AS
+        tokens.Write(New Byte() {&HE3, 8, 0, 7, 5}) 'ENVCHANGE: the collation
+        tokens.Write(Collation)
+        tokens.Write(CByte(0))
         WriteDone(tokens, 0, 0)
         Return reply.ToArray()
     End Function
@@ -135,31 +143,26 @@ Module SqlServer
         Dim statement As Match = Regex.Match(values(0), "^\s*SELECT\s+(.+?)\s+FROM\s+(\w+)\s+WHERE\s+(\w+)\s*=\s*(@\w+)\s*$", RegexOptions.IgnoreCase)
         If Not statement.Success Then Throw New NotSupportedException(values(0))
         Dim lines As String() = File.ReadAllLines(Path.Combine(dataFolder, statement.Groups(2).Value & ".tsv"))
-        Dim header As New List(Of String)(lines(0).Split(ControlChars.Tab))
-        Dim columns As New List(Of String)(statement.Groups(1).Value.Split(","c))
-        columns.Add(statement.Groups(3).Value)
-        Dim indexes As New List(Of Integer)
-        For Each column As String In columns
-            indexes.Add(header.FindIndex(Function(name) name.Equals(column.Trim(), StringComparison.OrdinalIgnoreCase)))
-            If indexes.Last() < 0 Then Throw New InvalidDataException("Invalid column name " & column)
-        Next
-        Dim condition As Integer = indexes.Last()
-        columns.RemoveAt(columns.Count - 1)
+        Dim header As String() = lines(0).Split(ControlChars.Tab)
+        Dim columns As String() = statement.Groups(1).Value.Split(","c).Select(Function(column) column.Trim()).ToArray()
+        Dim indexes As Integer() = columns.Select(Function(column) ColumnIndex(header, column)).ToArray()
+        Dim condition As Integer = ColumnIndex(header, statement.Groups(3).Value)
 
         Dim reply As New MemoryStream
         Dim tokens As New BinaryWriter(reply)
         tokens.Write(CByte(&H81)) 'COLMETADATA, each column an NVARCHAR(4000)
-        tokens.Write(CShort(columns.Count))
+        tokens.Write(CShort(columns.Length))
         For Each column As String In columns
-            tokens.Write(New Byte() {0, 0, 0, 0, 1, 0, &HE7, &H40, &H1F, 9, 4, &HD0, 0, &H34})
-            WriteName(tokens, column.Trim())
+            tokens.Write(New Byte() {0, 0, 0, 0, 1, 0, &HE7, &H40, &H1F})
+            tokens.Write(Collation)
+            WriteName(tokens, column)
         Next
         Dim rows As Long = 0
         For Each line As String In lines.Skip(1)
             Dim fields As String() = line.Split(ControlChars.Tab)
             If condition >= fields.Length OrElse Not fields(condition).Equals(parameters(statement.Groups(4).Value), StringComparison.OrdinalIgnoreCase) Then Continue For
             tokens.Write(CByte(&HD1)) 'ROW
-            For Each index As Integer In indexes.Take(columns.Count)
+            For Each index As Integer In indexes
                 If index >= fields.Length Then
                     tokens.Write(UShort.MaxValue) 'NULL
                 Else
@@ -171,6 +174,12 @@ Module SqlServer
         Next
         WriteDone(tokens, &HC1, rows)
         Return reply.ToArray()
+    End Function
+
+    Private Function ColumnIndex(ByVal header As String(), ByVal column As String) As Integer
+        Dim index As Integer = Array.FindIndex(header, Function(name) name.Equals(column, StringComparison.OrdinalIgnoreCase))
+        If index < 0 Then Throw New InvalidDataException("Invalid column name " & column)
+        Return index
     End Function
 
 End Module
