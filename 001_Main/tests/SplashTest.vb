@@ -13,7 +13,10 @@ Public Class SplashTest
                                      shownLocation = splash.Location
                                  End Sub
         Dim watch As Stopwatch = Stopwatch.StartNew()
-        Application.Run(splash)
+        ' Closes a splash that has not closed itself, so that the test ends.
+        Using guard As New Threading.Timer(Sub() splash.BeginInvoke(New Action(AddressOf splash.Close)), Nothing, 10000, Threading.Timeout.Infinite)
+            Application.Run(splash)
+        End Using
         watch.Stop()
 
         Dim screen As Drawing.Rectangle = Windows.Forms.Screen.PrimaryScreen.Bounds
@@ -22,7 +25,7 @@ Public Class SplashTest
         Assert.InRange(shownLocation.X, (screen.Width - 500) \ 2, (screen.Width - 499) \ 2)
         Assert.InRange(shownLocation.Y, (screen.Height - 251) \ 2, (screen.Height - 250) \ 2)
         Assert.Equal(New Drawing.Size(500, 251), splash.BackgroundImage.Size)
-        Assert.InRange(watch.ElapsedMilliseconds, 1900, 10000)
+        Assert.InRange(watch.ElapsedMilliseconds, 1900, 5000)
         Assert.True(splash.IsDisposed)
     End Sub
 
