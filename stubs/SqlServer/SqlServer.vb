@@ -147,6 +147,7 @@ Module SqlServer
         Dim columns As String() = statement.Groups(1).Value.Split(","c).Select(Function(column) column.Trim()).ToArray()
         Dim indexes As Integer() = columns.Select(Function(column) ColumnIndex(header, column)).ToArray()
         Dim condition As Integer = ColumnIndex(header, statement.Groups(3).Value)
+        Dim wanted As String = parameters(statement.Groups(4).Value)
 
         Dim reply As New MemoryStream
         Dim tokens As New BinaryWriter(reply)
@@ -160,7 +161,7 @@ Module SqlServer
         Dim rows As Long = 0
         For Each line As String In lines.Skip(1)
             Dim fields As String() = line.Split(ControlChars.Tab)
-            If condition >= fields.Length OrElse Not fields(condition).Equals(parameters(statement.Groups(4).Value), StringComparison.OrdinalIgnoreCase) Then Continue For
+            If condition >= fields.Length OrElse Not fields(condition).Equals(wanted, StringComparison.OrdinalIgnoreCase) Then Continue For
             tokens.Write(CByte(&HD1)) 'ROW
             For Each index As Integer In indexes
                 If index >= fields.Length Then
