@@ -106,7 +106,11 @@ Public Class ShellDLL
                             myReader.Read()
                             xhMC = myReader.GetString(0)
                             gGXh = myReader.GetString(1)
+                        Else
+                            xhMC = ""
+                            gGXh = ""
                         End If
+                        myReader.Close()
                     End If
                     acSheet.Cells(i, 2).Value = xhMC
                     acSheet.Cells(i, 3).Value = gGXh

@@ -28,7 +28,7 @@ Module ExcelLauncher
                 Next
             End If
 
-            Dim myExcelKey2003 As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\11.0\Excel\Options", True)
+            Dim myExcelKey2003 As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\Microsoft\Office\11.0\Excel\Options")
             If myExcelKey2003.GetValue("OPEN") IsNot Nothing Then
                 myExcelKey2003.DeleteValue("OPEN")
             End If
@@ -57,7 +57,7 @@ Module ExcelLauncher
                 Next
             End If
 
-            Dim myExcelKey2007 As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\12.0\Excel\Options", True)
+            Dim myExcelKey2007 As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\Microsoft\Office\12.0\Excel\Options")
             If myExcelKey2007.GetValue("OPEN") IsNot Nothing Then
                 myExcelKey2007.DeleteValue("OPEN")
             End If
@@ -80,7 +80,7 @@ Module ExcelLauncher
                 Next
             End If
 
-            Dim myExcelKey2010 As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\14.0\Excel\Options", True)
+            Dim myExcelKey2010 As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\Microsoft\Office\14.0\Excel\Options")
             If myExcelKey2010.GetValue("OPEN") IsNot Nothing Then
                 myExcelKey2010.DeleteValue("OPEN")
             End If
@@ -104,7 +104,7 @@ Module ExcelLauncher
                 Next
             End If
 
-            Dim myExcelKey2013 As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\15.0\Excel\Options", True)
+            Dim myExcelKey2013 As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\Microsoft\Office\15.0\Excel\Options")
             If myExcelKey2013.GetValue("OPEN") IsNot Nothing Then
                 myExcelKey2013.DeleteValue("OPEN")
             End If
@@ -114,8 +114,8 @@ Module ExcelLauncher
         ' runs only until that file appears.
         If Not System.IO.File.Exists(System.Windows.Forms.Application.StartupPath & "\hdExtNewMain.tlb") Then
             'regasm hdExtNewMain.dll /tlb /codebase
-            Shell(System.Windows.Forms.Application.StartupPath & "\RegAsm.exe hdExtNewMain.dll /tlb /codebase", vbHide, True)
-            Shell(System.Windows.Forms.Application.StartupPath & "\RegAsm.exe NewComyh.dll /tlb /codebase", vbHide, True)
+            Shell(System.Windows.Forms.Application.StartupPath & "\RegAsm.exe """ & System.Windows.Forms.Application.StartupPath & "\hdExtNewMain.dll"" /tlb /codebase", vbHide, True)
+            Shell(System.Windows.Forms.Application.StartupPath & "\RegAsm.exe """ & System.Windows.Forms.Application.StartupPath & "\NewComyh.dll"" /tlb /codebase", vbHide, True)
         End If
 
 

@@ -26,12 +26,12 @@ Public Class LauncherTest
                     Write(addins, name, "")
                 Next
             Next
+            ' Excel 12.0 was never started by this user: its Options key is absent.
             Write(keys(1), "OPEN", "old.xla")
-            Write(keys(4), "OPEN", "old.xlam")
             File.WriteAllText(Path.Combine(folder, files(0)), "")
             File.WriteAllText(Path.Combine(folder, files(1)), "")
 
-            Dim start As New ProcessStartInfo(Path.Combine(folder, "ExcelAddinSetup.exe")) With {.WorkingDirectory = folder, .UseShellExecute = False, .RedirectStandardOutput = True}
+            Dim start As New ProcessStartInfo(Path.Combine(folder, "ExcelAddinSetup.exe")) With {.WorkingDirectory = Path.GetTempPath(), .UseShellExecute = False, .RedirectStandardOutput = True}
             start.EnvironmentVariables("MONO_IOMAP") = "all"
             Dim output As String
             Using launcher As Process = Process.Start(start)
