@@ -1,7 +1,7 @@
 ' Stand-in for EXCEL.EXE of Excel 2007 (Office 12.0), a host program that can't be had here.
 ' "EXCEL.EXE /regserver" records it in the registry as an install does: InstallRoot\Path is its
-' folder, ending in a separator, and the Options key is created. Started plainly, it prints its
-' folder and the add-in that Options\OPEN names, and exits.
+' folder, ending in a separator. Started plainly, it prints its folder and the add-in that
+' Options\OPEN names, and exits.
 Imports Microsoft.Win32
 
 Module ExcelApp
@@ -10,7 +10,6 @@ Module ExcelApp
         Dim folder As String = AppDomain.CurrentDomain.BaseDirectory
         If args.Length > 0 AndAlso args(0).ToLower() = "/regserver" Then
             Registry.LocalMachine.CreateSubKey("SOFTWARE\Microsoft\Office\12.0\Excel\InstallRoot").SetValue("Path", folder)
-            Registry.CurrentUser.CreateSubKey("Software\Microsoft\Office\12.0\Excel\Options")
             Console.WriteLine("Excel 12.0 registered in " & folder)
         Else
             Dim options As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\12.0\Excel\Options")
