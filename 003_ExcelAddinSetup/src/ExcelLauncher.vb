@@ -1,9 +1,9 @@
 Module ExcelLauncher
+    <STAThread()> _
     Sub Main()
         RegisterAddinsAndLaunchExcel()
     End Sub
 
-    <STAThread()> _
     Sub RegisterAddinsAndLaunchExcel()
         ' Each getter returns an empty string when its InstallRoot key is absent. The Length > 0
         ' checks depend on that.
