@@ -25,8 +25,7 @@ Public Class ShellDLL
 
             If myDoc.SelectSingleNode("descendant::xldDbSet/op1").InnerText = True Then  'true
                 Dim connStr As String = myDoc.SelectSingleNode("descendant::xldDbSet/tx1").InnerText
-                Dim myConn As New OleDb.OleDbConnection
-                myConn = New OleDbConnection(GetConstring(connStr))
+                Dim myConn As New OleDbConnection(GetConstring(connStr))
                 Dim ds As New DataSet
                 Try
                     myConn.Open()
@@ -90,8 +89,7 @@ Public Class ShellDLL
 
         ElseIf extIndex = 4 Then
             Dim indexOne As Integer = -1
-            Dim myConn As New OleDb.OleDbConnection
-            myConn = New OleDbConnection(GetConstring(myMDB))
+            Dim myConn As New OleDbConnection(GetConstring(myMDB))
             Dim xhMC = ""
             Dim gGXh = ""
             Try
