@@ -161,21 +161,19 @@ Public Class ShellDLL
     Public Function GetsqlDbconString(ByVal workPath As String) As String
         Dim myDoc As New XmlDocument
         myDoc.Load(workPath & "\hdExtFormInfo.xml")
-        Dim fileName As String = myDoc.SelectSingleNode("descendant::xldDbSet/tx4").InnerText
-        Dim settingFile As String = fileName
+        Dim settingFile As String = myDoc.SelectSingleNode("descendant::xldDbSet/tx4").InnerText
         If (File.Exists(settingFile) = False) Then
             System.Windows.Forms.MessageBox.Show("未找服务器配置文件!", "系统提示", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Warning)
             Return ""
         End If
 
-        Dim mRijndael As New RijndaelManaged()
         Dim sqlIP As String = ""
         Dim sqlUser As String = ""
         Dim sqlPwd As String = ""
         Dim sqldb As String = ""
 
         Dim Reader As BinaryReader
-        Dim fileStm As New Filestream(settingFile, FileMode.Open, FileAccess.Read)
+        Dim fileStm As New FileStream(settingFile, FileMode.Open, FileAccess.Read)
         Reader = New BinaryReader(fileStm, System.Text.Encoding.Default)
         Try
             sqlIP = Decrypto(Reader.ReadString())
