@@ -231,8 +231,8 @@ Public Class ShellDLL
         Dim mRijndael As SymmetricAlgorithm = New RijndaelManaged()
         Dim sTemp As String = "E4ghj*Ghg7!rNIfb&95GUY86GfghUb#er57HBh(u%g6HJ($jhWk7&!hg4ui%$hjk"
         mRijndael.GenerateIV()
-        Dim aryKey As Byte() = mRijndael.IV
-        Dim intLength As Integer = aryKey.Length
+        Dim aryIV As Byte() = mRijndael.IV
+        Dim intLength As Integer = aryIV.Length
 
         If (sTemp.Length > intLength) Then
             sTemp = sTemp.Substring(0, intLength)
